@@ -109,6 +109,7 @@ Public Class MainForm
 
     <System.Security.Permissions.StrongNameIdentityPermission(System.Security.Permissions.SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function DecryptString(ByVal strToDecrypt As String) As String
+        If strToDecrypt = String.Empty Then Return String.Empty
         Dim des As System.Security.Cryptography.DESCryptoServiceProvider = New System.Security.Cryptography.DESCryptoServiceProvider
         Dim byteCount As Integer = CInt((strToDecrypt.Length / 2) - 1)
         Dim byteInput(byteCount) As Byte
