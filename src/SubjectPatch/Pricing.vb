@@ -36,10 +36,14 @@ Public Class Pricing
 
         'Open connection
         objCmd.Connection.Open()
-        strSQL = QueryString("GetCount.sql")
-        objCmd.CommandText = strSQL
-        objval = objCmd.ExecuteScalar
-        objCmd.Connection.Close()
+        Try
+            strSQL = QueryString("GetCount.sql")
+            objCmd.CommandText = strSQL
+            objval = objCmd.ExecuteScalar
+        Finally
+            objCmd.Connection.Close()
+            objCmd.Dispose()
+        End Try
 
         Try
             If objval Is DBNull.Value Then Return -1 Else Return CInt(objval)
@@ -79,6 +83,8 @@ Public Class Pricing
                                                                         MessageBoxButtons.OK, _
                                                                         MessageBoxIcon.Error)
             statusText = "Update failed, please contact technical support."
+        Finally
+            mobjConn.Close()
         End Try
 
     End Function
