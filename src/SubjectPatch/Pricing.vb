@@ -89,12 +89,12 @@ Public Class Pricing
 
     End Function
 
-    Public Function QueryString(ByVal procName As String) As String
+    Public Function QueryString(ByVal scriptName As String) As String
         Dim sql As New System.Text.StringBuilder
         Dim stream As Stream = Nothing
         Try
-            Dim sqlStream As String = "SubjectPatch." & procName
-            stream = Me.GetType.Assembly.GetManifestResourceStream(sqlStream)
+            Dim resourceName As String = "SubjectPatch." & scriptName
+            stream = Me.GetType.Assembly.GetManifestResourceStream(resourceName)
 
             Try
                 ' Open the embedded resource for reading.
