@@ -25,7 +25,6 @@ Public Class Pricing
 
     Public Function GetCountNewSubjects() As Integer
         Dim objval As Object
-        Dim strSQL As String
 
         'Instanciate a Command object
         Dim objCmd As SqlCommand = New SqlCommand
@@ -37,8 +36,7 @@ Public Class Pricing
         'Open connection
         objCmd.Connection.Open()
         Try
-            strSQL = QueryString("GetCount.sql")
-            objCmd.CommandText = strSQL
+            objCmd.CommandText = QueryString("GetCount.sql")
             objval = objCmd.ExecuteScalar
         Finally
             objCmd.Connection.Close()
@@ -54,7 +52,6 @@ Public Class Pricing
     End Function
 
     Public Function ExecuteUpdate() As Integer
-        Dim strSQL As String
         Dim intUpdatedRecords As Integer = 0
 
         Try
@@ -68,8 +65,7 @@ Public Class Pricing
             'Open connection
             objCmd.Connection.Open()
 
-            strSQL = QueryString("InsertSubject.sql")
-            objCmd.CommandText = strSQL
+            objCmd.CommandText = QueryString("InsertSubject.sql")
             intUpdatedRecords = CInt(objCmd.ExecuteScalar)
             objCmd.Connection.Close()
 
