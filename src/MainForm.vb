@@ -111,14 +111,13 @@ Public Class MainForm
     Public Shared Function DecryptString(ByVal strToDecrypt As String) As String
         If strToDecrypt = String.Empty Then Return String.Empty
         Dim des As System.Security.Cryptography.DESCryptoServiceProvider = New System.Security.Cryptography.DESCryptoServiceProvider
-        Dim byteCount As Integer = CInt((strToDecrypt.Length / 2) - 1)
-        Dim byteInput(byteCount) As Byte
+        Dim lastByteIndex As Integer = CInt((strToDecrypt.Length / 2) - 1)
+        Dim byteInput(lastByteIndex) As Byte
         Dim memOut As System.IO.MemoryStream = New System.IO.MemoryStream
-        Dim sStrip As String
         Dim sOutput As System.Text.StringBuilder = New System.Text.StringBuilder
         Dim i As Integer
 
-        For i = 0 To CInt((strToDecrypt.Length / 2) - 1)
+        For i = 0 To lastByteIndex
             Dim sBlock As String = strToDecrypt.Substring(i * 2, 2)
             Dim ByteIn As Integer = Convert.ToInt32(sBlock, 16)
             byteInput(i) = CByte(ByteIn)
@@ -135,9 +134,8 @@ Public Class MainForm
         For Each b As Byte In memOut.ToArray
             sOutput.Append(Chr(b))
         Next
-        sStrip = sOutput.ToString
 
-        Return sStrip
+        Return sOutput.ToString
     End Function
 
     Private Sub btnExecute_Click(ByVal sender As Object, ByVal e As System.EventArgs) _
